@@ -22,7 +22,7 @@ typedef struct { int32_t Data1; int16_t Data2, Data3; uint8_t Data4[8]; } GUID;
 typedef struct { int32_t Size; int16_t VendorID, ProductID, VersionNumber; } HIDD_ATTRIBUTES;
 typedef struct {
     int16_t Usage, UsagePage, InputReportByteLength, OutputReportByteLength, FeatureReportByteLength;
-    int16_t Reserved[16];
+    int16_t Reserved[17];
     int16_t Counts[10];
 } HIDP_CAPS;
 typedef struct { int32_t cbSize; GUID InterfaceClassGuid; int32_t Flags; void *Reserved; } SP_DEVICE_INTERFACE_DATA;
@@ -320,6 +320,11 @@ int HidD_GetPreparsedData(int handle, int *preparsed)
     return board_of(handle) != NULL;
 }
 
+int HidD_FreePreparsedData(int preparsed)
+{
+    return board_of(preparsed) != NULL;
+}
+
 int HidP_GetCaps(int preparsed, HIDP_CAPS *caps)
 {
     memset(caps, 0, sizeof *caps);
@@ -334,6 +339,11 @@ int SetupDiGetClassDevsA(const GUID *guid, const char *enumerator, int parent, i
         read_devices();
     read_signal();
     return 1;
+}
+
+int SetupDiDestroyDeviceInfoList(int set)
+{
+    return set == 1;
 }
 
 int SetupDiEnumDeviceInterfaces(int set, int info, const GUID *guid, int index, SP_DEVICE_INTERFACE_DATA *data)

@@ -153,7 +153,7 @@ Public Class ioCtl
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
     Private Declare Function CreateFile Lib "kernel32" Alias "CreateFileA" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByRef lpSecurityAttributes As SECURITY_ATTRIBUTES, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As Integer) As Integer
     Private Declare Function FormatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Integer, ByRef lpSource As Integer, ByVal dwMessageId As Integer, ByVal dwLanguageZId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
-    Private Declare Function HidD_FreePreparsedData Lib "hid.dll" (ByRef PreparsedData As Integer) As Integer
+    Private Declare Function HidD_FreePreparsedData Lib "hid.dll" (ByVal PreparsedData As Integer) As Integer
     Private Declare Function HidD_GetAttributes Lib "hid.dll" (ByVal HidDeviceObject As Integer, ByRef Attributes As HIDD_ATTRIBUTES) As Integer
     Private Declare Function HidD_GetHidGuid Lib "hid.dll" (ByRef HidGuid As GUID) As Integer
     Private Declare Function HidD_GetPreparsedData Lib "hid.dll" (ByVal HidDeviceObject As Integer, ByRef PreparsedData As Integer) As Integer
@@ -197,7 +197,7 @@ Public Class ioCtl
         Dim InputReportByteLength As Short
         Dim OutputReportByteLength As Short
         Dim FeatureReportByteLength As Short
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=17 - 1)> Public Reserved() As Short
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=17)> Public Reserved() As Short
         Dim NumberLinkCollectionNodes As Short
         Dim NumberInputButtonCaps As Short
         Dim NumberInputValueCaps As Short
@@ -352,6 +352,7 @@ Public Class ioCtl
                     gProductID(gDeviceCnt - 1) = devAttributes.ProductID    ' プロダクトID登録
                     HidD_GetPreparsedData(hidHandle, preparsedData)  ' Capabilityを取得
                     HidP_GetCaps(preparsedData, gCapabilities(gDeviceCnt - 1))   ' Capabilityデータから機能情報を抽出
+                    HidD_FreePreparsedData(preparsedData)
 
                 Else
 
@@ -364,6 +365,7 @@ Public Class ioCtl
 
             memberIndex = memberIndex + 1
         Loop
+        SetupDiDestroyDeviceInfoList(deviceInfoSet)
         Return gDeviceCnt
     End Function
 

@@ -20,6 +20,11 @@ Public Class Form1
         Dim fmt As New USB_IO_Family.ioCtl.ST_CTL_OSC_FMT
         Dim input As New USB_IO_Family.ioCtl.ST_CTL_OSC_INPUT
 
+        If Not (IsNumeric(txtPeriod.Text) And IsNumeric(txtFmt1Ch.Text) And IsNumeric(txtFmt2Ch.Text) And IsNumeric(txtFmt3Port.Text) And IsNumeric(txtDataMax.Text)) Then
+            MsgBox("設定失敗")
+            Exit Sub
+        End If
+
         fmt.Period = CInt(txtPeriod.Text)
 
         ' ReDim with 3 makes four entries, and the fourth stays zero. Each sample record is
@@ -55,6 +60,8 @@ Public Class Form1
             ret = io.ctlOscInput(input, 0)
             If (ret <> 0) Then
                 MsgBox("受信失敗")
+                gValue1.Dispose()
+                gValue2.Dispose()
                 Exit Sub
             End If
             For i As Integer = 0 To (input.OscDataLenB / fmt.OscFmt.Length) - 1
@@ -115,6 +122,8 @@ Public Class Form1
                 Exit For
             End If
         Next
+        gValue1.Dispose()
+        gValue2.Dispose()
 
     End Sub
 
