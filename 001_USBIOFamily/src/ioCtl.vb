@@ -636,7 +636,7 @@ ERR_PROC:
 
         rtn = sendRcv(sndBuffer, rcvBuffer, deviceNo)
 
-        If rtn = 0 Then
+        If rtn = ERR_NONE Then
 
             ' The whole F8 reply is copied first so that unmapped offsets (3, 4, 13 and beyond 16)
             ' are written back with the values the board reported. Byte 0 is then replaced by the
@@ -727,7 +727,7 @@ ERR_PROC:
 
         rtn = sendRcv(sndBuffer, rcvBuffer, deviceNo)
 
-        If rtn = 0 Then
+        If rtn = ERR_NONE Then
             ' The number of input bytes returned depends on the product: &H110 gives 3, &H111
             ' gives 4, all others give 2.
             If gProductID(deviceNo) = &H110 Then            ' Product ID is &H110
@@ -781,7 +781,7 @@ ERR_PROC:
 
         rtn = sendRcv(sndBuffer, rcvBuffer, deviceNo)
 
-        If rtn = 0 Then
+        If rtn = ERR_NONE Then
             For i = 0 To UBound(stAD, 1) - 1
                 ' Example: low byte &H34 and high byte &H02 give &H0234 = 564.
                 stAD(i).AD = CType(rcvBuffer(3 + i * 3) * 256 Or rcvBuffer(2 + i * 3), UInt16)
