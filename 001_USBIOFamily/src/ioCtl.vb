@@ -919,14 +919,14 @@ ERR_PROC:
             ' Each counter takes 8 reply bytes: a 4-byte little-endian count, then the 4-byte
             ' little-endian internal counter. Counter 1 uses offsets 1-8 and counter 2 uses 9-16.
             ' Example: bytes 10 27 00 00 give &H2710 = 10000.
-            Cntr(i).Count = CType(rcvBuffer(1 + i * 8) +
+            Cntr(i).Count = rcvBuffer(1 + i * 8) +
                                (CType(rcvBuffer(2 + i * 8), UInt32) << 8) +
                                (CType(rcvBuffer(3 + i * 8), UInt32) << 16) +
-                               (CType(rcvBuffer(4 + i * 8), UInt32) << 24), UInt32)
-            Cntr(i).InCounter = CType(rcvBuffer(5 + i * 8) +
+                               (CType(rcvBuffer(4 + i * 8), UInt32) << 24)
+            Cntr(i).InCounter = rcvBuffer(5 + i * 8) +
                                (CType(rcvBuffer(6 + i * 8), UInt32) << 8) +
                                (CType(rcvBuffer(7 + i * 8), UInt32) << 16) +
-                               (CType(rcvBuffer(8 + i * 8), UInt32) << 24), UInt32)
+                               (CType(rcvBuffer(8 + i * 8), UInt32) << 24)
         Next
         Return rtn
 
