@@ -290,7 +290,6 @@ Public Class ioCtl
         Dim preparsedData As Integer
         Dim requiredSize As Integer
         Dim returnStatus As Integer
-        Dim rtnStatus As Integer
         Dim security As SECURITY_ATTRIBUTES
         Dim hidHandle As Integer
         ' HIDクラスGUIDを取得する
@@ -357,7 +356,7 @@ Public Class ioCtl
                 Else
 
                     ' デバイスが指定したタイプでない場合はクローズ
-                    rtnStatus = CloseHandle(hidHandle)
+                    returnStatus = CloseHandle(hidHandle)
 
                 End If
 
