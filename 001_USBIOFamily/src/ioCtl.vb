@@ -667,7 +667,7 @@ ERR_PROC:
     End Function
 
     '==========================================
-    ' IO Output->Input
+    ' IO Input->Output
     ' rtn =   0: 成功
     '        <0: エラー
 
