@@ -31,9 +31,9 @@ Public Class Form1
         ' therefore four bytes, and that length is the stride used below.
         ReDim fmt.OscFmt(3)
         ' The high bits pick the input type and the low bits the channel, so channel 1 gives &H81.
-        fmt.OscFmt(0) = &H80 + CInt(txtFmt1Ch.Text)
-        fmt.OscFmt(1) = &H40 + CInt(txtFmt2Ch.Text)
-        fmt.OscFmt(2) = &H20 + CInt(txtFmt3Port.Text)
+        fmt.OscFmt(0) = USB_IO_Family.ioCtl.OSC_FMT_AD10 + CInt(txtFmt1Ch.Text)
+        fmt.OscFmt(1) = USB_IO_Family.ioCtl.OSC_FMT_AD08 + CInt(txtFmt2Ch.Text)
+        fmt.OscFmt(2) = USB_IO_Family.ioCtl.OSC_FMT_DI + CInt(txtFmt3Port.Text)
 
         ret = io.ctlOscFmtSet(fmt, 0)
         If (ret <= 0) Then
@@ -58,7 +58,7 @@ Public Class Form1
         DataCnt = 0
         While True
             ret = io.ctlOscInput(input, 0)
-            If (ret <> 0) Then
+            If (ret <> USB_IO_Family.ioCtl.ERR_NONE) Then
                 MsgBox("受信失敗")
                 gValue1.Dispose()
                 gValue2.Dispose()
@@ -71,7 +71,7 @@ Public Class Form1
 
                 For CH = 0 To fmt.OscFmt.Length - 1
                     ' Records starting at byte 60 or later are stored as -1 on all three channels.
-                    If (dataTop >= 60) Then
+                    If (dataTop >= USB_IO_Family.ioCtl.OSC_RCV_MAX_LENB) Then
                         CH1(DataCnt) = -1
                         CH2(DataCnt) = -1
                         CH3(DataCnt) = -1
